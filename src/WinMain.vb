@@ -169,7 +169,7 @@ Friend Module WinMain
     Private Sub OnMyDeviceLoost(ByVal TheForm As Form)
         KillAllVertexes()
         LöscheAlleSurfaces()
-        MYUSER.MYMK3D.SetzeLichtSchalter(1, True)
+        MYUSER.MYMK3D.SetzeLichtSchalter(1, False)
         MYUSER.MYMK3D.FreigabeLicht(1)
     End Sub
 
