@@ -276,7 +276,7 @@ Friend Module WinMain
                         Dreher = Dreher + 1S
                     End If
 
-                    MYUSER.MYMK3D.RenderMeshSimple(1, New Vector3(1.25, 0.0, 3.0), 30S, 0.0, CType(Dreher, Single), 0.0)
+                    MYUSER.MYMK3D.RenderMeshSimple(1, New Vector3(1.25, 0.0, 3.0), 30S, 0.0, Dreher, 0.0)
 
                     MYUSER.MYMK3D.BerechneCam()
 
