@@ -7,12 +7,12 @@ Friend Module WinMain
     Public MYUSER As New cUserDefault
     Public MyDeviceLoost As Boolean
     'Statics
-    Private Dim ArrayBuffer(780) As mModul.D3DVERTEX
-    Private Dim MyMode As Boolean
-    Private Dim Num As Integer
-    Private Dim Dreher As Short
-    Private Dim Breite As Single
-    Private Dim Höhe As Single
+    Private ArrayBuffer(780) As mModul.D3DVERTEX
+    Private MyMode As Boolean
+    Private Num As Integer
+    Private Dreher As Short
+    Private Breite As Single
+    Private Höhe As Single
 
     <STAThread()> _
     Public Sub Main()
